@@ -48,6 +48,7 @@ Public Class HomePage
         ' The source is set before any handler is attached, so every later WriteEntry has it.
         errlog.Source = "PrintApplication-Client"
         errlog.MachineName = "."
+        CreateRegEntry()
         AssignChangeFlagEvent()
         ' The window stays hidden; it exists to hold the printer handlers and the dispatcher.
         Me.Visibility = Windows.Visibility.Hidden
@@ -77,6 +78,7 @@ Public Class HomePage
             If DirectCast(sender, PrinterMonitorComponent).PrintJobs.Count <> 0 Then
                 errlog.WriteEntry("AddedPrinterJob: PrintJobs.Count > 0", EventLogEntryType.Information)
                 GetJobDetails(DirectCast(sender, PrinterMonitorComponent).PrintJobs)
+                CheckIfLogExists()
                 GetJobDetailsFromtable()
             End If
             errlog.WriteEntry("AddedPrinterJob: PrintJob esc code", EventLogEntryType.Information)
@@ -227,10 +229,6 @@ Public Class HomePage
             ' non-numeric page value throws here and is logged below.
             If CopiesCount <> 0 Then
                 NoOfPages = (Convert.ToInt32(NoOfPages) * CopiesCount).ToString()
-            End If
-
-            If LogFound = True Then
-                AddPrintJobDetails()
             End If
 
         Catch ex As Exception

@@ -49,6 +49,7 @@ Public Class MainWindow
             txtNoOfPages.Text = NoOfPages
             txtLoggedInUser.Text = loggedinUser
             txtLoggedInHandler.Text = Handler
+            _sHandler = Handler
 
             hostname = Dns.GetHostName()
             ip = Dns.GetHostEntry(hostname)
