@@ -202,6 +202,8 @@ Public Class HomePage
         Try
             PrintEventLog.Log = "Microsoft-Windows-PrintService/Operational"
             PrintEventLog.MachineName = "."
+            ' Each poll reads the copies afresh, so a count from an earlier job is not reused.
+            CopiesCount = 0
             For Each eventEntry As EventLogEntry In PrintEventLog.Entries
 
                 ' Only entries from the last ten minutes that match the current JobId are
@@ -233,6 +235,8 @@ Public Class HomePage
 
         Catch ex As Exception
             errlog.WriteEntry(ex.ToString() & " LogFound: " & LogFound.ToString(), EventLogEntryType.Error)
+        Finally
+            PrintEventLog.Dispose()
         End Try
 
     End Sub

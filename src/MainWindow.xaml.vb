@@ -53,10 +53,8 @@ Public Class MainWindow
 
             hostname = Dns.GetHostName()
             ip = Dns.GetHostEntry(hostname)
-            ' AddressList(1) is the host's second address, so a host with fewer than two throws
-            ' here; the catch then skips GetCurrentCase and the prompt opens without a recent
-            ' case.
-            txtSystemIP.Text = ip.AddressList(1).ToString()
+            ' The host's second address is used; a host with a single address uses that one.
+            txtSystemIP.Text = ip.AddressList(Math.Min(1, ip.AddressList.Length - 1)).ToString()
 
             GetCurrentCase()
 
@@ -68,13 +66,15 @@ Public Class MainWindow
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        ' The cancel is recorded before closing, and a failed save only reaches the event log.
+        ' The cancel is recorded before closing; a failed save is logged and the window still
+        ' closes.
         AddPrintJobDetails("Cancelled")
         Me.Close()
 
     End Sub
     Private Sub btnOk_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        AddPrintJobDetails("Printed")
+        ' A failed save keeps the window open with the error shown, so OK can be pressed again.
+        If Not AddPrintJobDetails("Printed") Then Return
         ' Clearing must follow AddPrintJobDetails, which reads the case code from txtCase.
         txtCase.Text = String.Empty
         lblCase.Text = String.Empty
@@ -125,9 +125,10 @@ Public Class MainWindow
         txtNoOfPages.Text = String.Empty
     End Sub
     ''' <summary>
-    ''' Status is stored as given; the buttons pass "Printed" or "Cancelled".
+    ''' Status is stored as given; the buttons pass "Printed" or "Cancelled". Returns False
+    ''' when the save fails.
     ''' </summary>
-    Private Sub AddPrintJobDetails(ByVal Status As String)
+    Private Function AddPrintJobDetails(ByVal Status As String) As Boolean
         Dim intReturn As Integer
 
         Try
@@ -141,8 +142,7 @@ Public Class MainWindow
             arParameters(2) = New OleDbParameter("@JOBID", txtJobID.Text)
             arParameters(3) = New OleDbParameter("@FILENAME", txtFileName.Text)
             arParameters(4) = New OleDbParameter("@DEVICENAME", txtDeviceName.Text)
-            ' A page count that is not a whole number throws here, so nothing is recorded, but the
-            ' window still closes because the error is only logged.
+            ' A page count that is not a whole number throws here, so nothing is recorded.
             arParameters(5) = New OleDbParameter("@NOOFPAGES", Convert.ToInt32(txtNoOfPages.Text.ToString()))
             arParameters(6) = New OleDbParameter("@LOGGEDINUSER", txtLoggedInUser.Text)
             arParameters(7) = New OleDbParameter("@FUNCTION", "Insert")
@@ -154,13 +154,15 @@ Public Class MainWindow
             intReturn = oKhData.ExecuteNonQuery("ky_NETCONInsertPrintJobDetails", arParameters)
 
             mainerrlog.WriteEntry("AddPrintJobDetails: Details saved Main window, JOBID: " & txtJobID.Text.Trim() & " intReturn:" & intReturn.ToString(), EventLogEntryType.Information)
-
+            Return True
 
         Catch ex As Exception
             mainerrlog.WriteEntry(ex.ToString() & " JOBID: " & txtJobID.Text, EventLogEntryType.Error)
+            lblErrorMsg.Content = ex.Message
+            Return False
         End Try
 
-    End Sub
+    End Function
     Public Sub GetCurrentCase()
 
         Dim objDataTable As DataTable = New DataTable
