@@ -116,7 +116,7 @@ Public Class MainWindow
         End If
     End Sub
 
-    Private Sub ClearFiels()
+    Private Sub ClearFields()
         txtCase.Text = String.Empty
         txtDeviceName.Text = String.Empty
         txtFileName.Text = String.Empty
