@@ -95,7 +95,7 @@ Public Class HomePage
             ' skips the form.
             If fileName <> String.Empty Then
                 ' Each client prompts only for jobs sent by its own Windows user.
-                If (loggedinUser = Environment.UserName.ToString()) Then
+                If (loggedinUser = Environment.UserName) Then
                     errlog.WriteEntry(" OpenPrintForm: Opening Print Form", EventLogEntryType.Information)
                     Dim obwindow As MainWindow = New MainWindow(JobId, Handler, deviceName, fileName, NoOfPages, loggedinUser)
                     obwindow.Show()
@@ -133,7 +133,7 @@ Public Class HomePage
     Public Sub GetJobDetailsFromtable()
         Dim dtgrid As DataTable = New DataTable()
         Try
-            Dim Oleparameters As OleDbParameter() = New OleDbParameter(0) {New OleDbParameter("@JOBNAME", jobname)}
+            Dim Oleparameters As OleDbParameter() = {New OleDbParameter("@JOBNAME", jobname)}
             dtgrid = oKhData.FillDataTable("ky_NETFetchCaseForPrintJob", Oleparameters)
             If (dtgrid.Rows.Count > 0) Then
                 ' When a row exists, its values replace the ones just read from the print
@@ -147,7 +147,7 @@ Public Class HomePage
             End If
             ' Index 0 is the executable path, so the handler is the first real argument. If
             ' there is none, the index throws, the catch logs it and no form opens.
-            Handler = Environment.GetCommandLineArgs()(1).ToString()
+            Handler = Environment.GetCommandLineArgs()(1)
             ' WPF windows must be created on this window's dispatcher thread. Invoke blocks
             ' the caller until OpenPrintForm returns.
             Dispatcher.Invoke(Sub() OpenPrintForm())
@@ -162,7 +162,7 @@ Public Class HomePage
             ' queue changed.
             Dim printerMonitor As PrinterMonitorComponent = New PrinterMonitorComponent()
             printerMonitor.AddPrinter(Item)
-            AddHandler printerMonitor.PrinterInformationChanged, New PrinterMonitorComponent.PrinterEventHandler(AddressOf AddedPrinterJob)
+            AddHandler printerMonitor.PrinterInformationChanged, AddressOf AddedPrinterJob
         Next
     End Sub
 
@@ -211,17 +211,17 @@ Public Class HomePage
                 If eventEntry.InstanceId = 307 And eventEntry.TimeGenerated >= DateTime.Now.AddMinutes(-10) Then
                     If eventEntry.ReplacementStrings(0) = JobId Then
 
-                        fileName = eventEntry.ReplacementStrings(1).ToString()
-                        loggedinUser = eventEntry.ReplacementStrings(2).ToString()
-                        deviceName = eventEntry.ReplacementStrings(4).ToString()
-                        NoOfPages = eventEntry.ReplacementStrings(7).ToString()
+                        fileName = eventEntry.ReplacementStrings(1)
+                        loggedinUser = eventEntry.ReplacementStrings(2)
+                        deviceName = eventEntry.ReplacementStrings(4)
+                        NoOfPages = eventEntry.ReplacementStrings(7)
                         LogFound = True
                     End If
                 End If
                 If eventEntry.InstanceId = 815 And eventEntry.TimeGenerated >= DateTime.Now.AddMinutes(-10) Then
                     If eventEntry.ReplacementStrings(0) = JobId Then
                         ' If several entries match, the last one read sets the count.
-                        CopiesCount = Convert.ToInt32(eventEntry.ReplacementStrings(7).ToString())
+                        CopiesCount = Convert.ToInt32(eventEntry.ReplacementStrings(7))
                     End If
 
                 End If

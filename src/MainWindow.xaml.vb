@@ -143,7 +143,7 @@ Public Class MainWindow
             arParameters(3) = New OleDbParameter("@FILENAME", txtFileName.Text)
             arParameters(4) = New OleDbParameter("@DEVICENAME", txtDeviceName.Text)
             ' A page count that is not a whole number throws here, so nothing is recorded.
-            arParameters(5) = New OleDbParameter("@NOOFPAGES", Convert.ToInt32(txtNoOfPages.Text.ToString()))
+            arParameters(5) = New OleDbParameter("@NOOFPAGES", Convert.ToInt32(txtNoOfPages.Text))
             arParameters(6) = New OleDbParameter("@LOGGEDINUSER", txtLoggedInUser.Text)
             arParameters(7) = New OleDbParameter("@FUNCTION", "Insert")
             arParameters(8) = New OleDbParameter("@STATUS", Status)
